@@ -1,0 +1,5 @@
+Partial Class ErrorDialog
+    Inherits Form
+
+    Private _btnCopy As Button
+End Class
