@@ -140,7 +140,8 @@ Friend Class ErrorDialog
 
     Private Sub OnCopy(sender As Object, e As EventArgs)
         Try
-            Clipboard.SetText(_copyText)
+            ' A plain string, as in TrayApp.StripClipboardToPlainText (Mono's SetText breaks later reads).
+            Clipboard.SetDataObject(_copyText, True)
             _btnCopy.Text = "Copied"
             ' If this hook throws, the button shows "Could not copy" even though the clipboard was
             ' already set.

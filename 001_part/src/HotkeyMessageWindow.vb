@@ -20,11 +20,12 @@ Friend Class HotkeyMessageWindow
         Try
             ' The same string yields the same message number in every process, so a sender must
             ' use this exact name.
-            _exitMsg = CInt(HotkeyManager.RegisterWindowMessage("PCSweeper_VelronorComm_2026_ExitRequest"))
+            _exitMsg = CInt(HotkeyManager.RegisterWindowMessage(HotkeyManager.ExitRequestName))
         Catch
             _exitMsg = 0
         End Try
-        Dim cp As New CreateParams()
+        ' Mono's X11 driver needs a caption, even for a window that is never shown.
+        Dim cp As New CreateParams() With {.Caption = ""}
         CreateHandle(cp)
     End Sub
 

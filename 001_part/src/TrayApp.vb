@@ -1131,8 +1131,9 @@ Friend Class TrayApp
         Try
             ' Images and file lists are rejected first, so content mixing them with text is never
             ' replaced by its text part alone.
-            If Clipboard.ContainsData(DataFormats.Bitmap) OrElse
-                    Clipboard.ContainsData(DataFormats.FileDrop) Then
+            Dim data As IDataObject = Clipboard.GetDataObject()
+            If data IsNot Nothing AndAlso (data.GetDataPresent(DataFormats.Bitmap) OrElse
+                    data.GetDataPresent(DataFormats.FileDrop)) Then
                 ShowBalloon("Clipboard contains an image or file — nothing to convert.")
                 Return
             End If
@@ -1154,7 +1155,9 @@ Friend Class TrayApp
                 ShowBalloon("Clipboard text is already plain text.")
                 Return
             End If
-            Clipboard.SetText(plain, TextDataFormat.UnicodeText)
+            ' Set as a plain string: under Mono, SetText also registers a serialized format that
+            ' makes a later read of another program's text throw.
+            Clipboard.SetDataObject(plain, True)
 
             ' Keep the stripped text on the clipboard for as long as the timer
             ' poller keeps seeing it unchanged there.
@@ -1177,10 +1180,10 @@ Friend Class TrayApp
         ' The empty replacement fallbacks make characters without a Windows-1252 form encode to
         ' zero bytes, so they vanish instead of turning into "?". For example, "é" is kept and "→"
         ' is dropped.
-        Dim cp1252 As Text.Encoding = Text.Encoding.GetEncoding(1252,
-                New Text.EncoderReplacementFallback(""),
-                New Text.DecoderReplacementFallback(""))
-        Dim sb As New Text.StringBuilder()
+        Dim cp1252 As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252,
+                New System.Text.EncoderReplacementFallback(""),
+                New System.Text.DecoderReplacementFallback(""))
+        Dim sb As New System.Text.StringBuilder()
         ' Text is walked one Char at a time, so each half of a surrogate pair is tried alone.
         ' Neither half has a Windows-1252 form, so characters outside the Basic Multilingual Plane
         ' are dropped whole.

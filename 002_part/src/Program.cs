@@ -9,6 +9,16 @@ using System.Text;
 using System.Threading;
 using System.Windows.Forms;
 
+static class Program
+{
+    [STAThread]
+    static void Main()
+    {
+        Application.EnableVisualStyles();
+        Application.Run(new SetupForm());
+    }
+}
+
 static class SetupPayload
 {
     private static byte[] ReadResourceBytes(string resourceName)
@@ -95,7 +105,7 @@ static class ShortcutHelper
     public static void CreateShortcut(string lnkPath, string targetExePath)
     {
         // Late-bound COM through WScript.Shell. Save overwrites an existing .lnk at the same path.
-        dynamic shell = Activator.CreateInstance(Type.GetTypeFromProgID("WScript.Shell"));
+        dynamic shell = Microsoft.VisualBasic.Interaction.CreateObject("WScript.Shell");
         dynamic shortcut = shell.CreateShortcut(lnkPath);
         shortcut.TargetPath = targetExePath;
         shortcut.WorkingDirectory = Path.GetDirectoryName(targetExePath);
