@@ -1,5 +1,6 @@
 # PC Sweeper, its Setup and the stand-ins for Windows in stubs/, built and run under Mono.
-#   make test    builds everything and runs all tests (on a display of their own, with xvfb-run)
+#   make test    builds everything and runs all tests, one project at a time (on a display of
+#                their own, with xvfb-run: both use the clipboard and the hotkeys)
 #   make start   starts PC Sweeper in the tray of $(DISPLAY)
 #   make setup   starts PC Sweeper Setup
 CONFIG ?= Release
@@ -22,8 +23,9 @@ stubs/bin/lib%.so: stubs/%.c
 	gcc -shared -fPIC -O2 -Wall -o $@ $< -lX11 -lXss -lpthread -ldl
 
 test: build
-	LD_LIBRARY_PATH=$(CURDIR)/stubs/bin LD_PRELOAD=$(CURDIR)/stubs/bin/libprocname.so MONO_IOMAP=all xvfb-run -a -s "-screen 0 1280x800x24" \
-		dotnet test PCSweeper.slnx -c $(CONFIG) --no-build
+	for t in tests/App.Tests/App.Tests.vbproj tests/Setup.Tests/Setup.Tests.csproj; do \
+		LD_LIBRARY_PATH=$(CURDIR)/stubs/bin LD_PRELOAD=$(CURDIR)/stubs/bin/libprocname.so MONO_IOMAP=all \
+		xvfb-run -a -s "-screen 0 1280x800x24" dotnet test $$t -c $(CONFIG) --no-build || exit 1; done
 
 # A display with a system tray, started when there is none.
 desktop:

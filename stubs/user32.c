@@ -223,7 +223,8 @@ int PostMessageW(void *hwnd, unsigned int msg, intptr_t wparam, intptr_t lparam)
 int PostMessage(void *hwnd, unsigned int msg, intptr_t wparam, intptr_t lparam) { return PostMessageW(hwnd, msg, wparam, lparam); }
 int PostMessageA(void *hwnd, unsigned int msg, intptr_t wparam, intptr_t lparam) { return PostMessageW(hwnd, msg, wparam, lparam); }
 
-/* The time of the last input on the clock of Environment.TickCount (CLOCK_MONOTONIC, ms). */
+/* The time of the last input on the clock of Environment.TickCount (CLOCK_MONOTONIC, ms). The
+   coarse clock is never ahead of it, so the caller's later TickCount is never behind the answer. */
 int GetLastInputInfo(LASTINPUTINFO *info)
 {
     int ok = 0;
@@ -231,7 +232,7 @@ int GetLastInputInfo(LASTINPUTINFO *info)
     XScreenSaverInfo *ss = connect_display() ? XScreenSaverAllocInfo() : NULL;
     if (ss && XScreenSaverQueryInfo(dpy, DefaultRootWindow(dpy), ss)) {
         struct timespec now;
-        clock_gettime(CLOCK_MONOTONIC, &now);
+        clock_gettime(CLOCK_MONOTONIC_COARSE, &now);
         uint64_t now_ms = (uint64_t)now.tv_sec * 1000 + (uint64_t)now.tv_nsec / 1000000;
         info->dwTime = (uint32_t)(now_ms - ss->idle);
         ok = 1;
