@@ -41,6 +41,7 @@ static int last_error;
 static XErrorHandler previous_handler;
 static pthread_t listener;
 static int listening;
+static uint32_t last_input;
 
 /* Errors on this library's own connection are recorded, not fatal; others go on as before. */
 static int on_error(Display *d, XErrorEvent *e)
@@ -234,7 +235,11 @@ int GetLastInputInfo(LASTINPUTINFO *info)
         struct timespec now;
         clock_gettime(CLOCK_MONOTONIC_COARSE, &now);
         uint64_t now_ms = (uint64_t)now.tv_sec * 1000 + (uint64_t)now.tv_nsec / 1000000;
-        info->dwTime = (uint32_t)(now_ms - ss->idle);
+        /* Recomputed from the idle time, the same input can come out a few ms apart: an answer
+           within 100 ms of the last one stands for the same input. */
+        uint32_t last = (uint32_t)(now_ms - ss->idle);
+        if ((uint32_t)(last - last_input) > 100 && (uint32_t)(last_input - last) > 100) last_input = last;
+        info->dwTime = last_input;
         ok = 1;
     }
     if (ss) XFree(ss);

@@ -358,7 +358,8 @@ Friend Class TrayApp
         ' A left-click only pokes the Bin (nothing changes in the clipboard) -- the
         ' menu, which carries every other thing (pause, edit, options), is for the
         ' right-click
-        AddHandler _trayIcon.Click, AddressOf OnTrayClick
+        ' MouseClick carries the button on Mono too, where Click comes with plain EventArgs.
+        AddHandler _trayIcon.MouseClick, AddressOf OnTrayClick
         AddHandler _trayIcon.MouseMove, AddressOf OnTrayMouseMove
     End Sub
 

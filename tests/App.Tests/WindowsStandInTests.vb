@@ -76,6 +76,8 @@ Public Class WindowsStandInTests
             Dim last = ScreenPower.LastInputTick()
             Assert.NotEqual(0UI, last)
             Assert.InRange(ScreenPower.IdleMilliseconds(last), 0L, 2000L)
+            Threading.Thread.Sleep(300)
+            Assert.Equal(last, ScreenPower.LastInputTick())   ' the same input, polled again
             Assert.Equal(5, ScreenPower.NotificationState())
         Finally
             ScreenPower.ActionHook = Nothing
