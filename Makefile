@@ -27,12 +27,12 @@ test: build
 		LD_LIBRARY_PATH=$(CURDIR)/stubs/bin LD_PRELOAD=$(CURDIR)/stubs/bin/libprocname.so MONO_IOMAP=all \
 		xvfb-run -a -s "-screen 0 1280x800x24" dotnet test $$t -c $(CONFIG) --no-build || exit 1; done
 
-# A display with a system tray, started when there is none.
+# A display with a system tray, started when there is none, and the Startup and Desktop folders.
 desktop:
 	xdpyinfo -display $(DISPLAY) >/dev/null 2>&1 || { Xvfb $(DISPLAY) -screen 0 1280x800x24 & sleep 2; }
 	pgrep -x trayer >/dev/null || { DISPLAY=$(DISPLAY) trayer --edge bottom --align right \
 		--widthtype pixel --width 120 --height 32 & sleep 1; }
-	mkdir -p $(STARTUP)
+	mkdir -p $(STARTUP) $(HOME)/Desktop
 
 start: build desktop
 	$(RUN) mono $(CURDIR)/$(APP)/PCSweeper.exe
