@@ -44,3 +44,18 @@ Module TestApp
         Return condition()
     End Function
 End Module
+
+''' <summary>A test class whose tray balloons are recorded in Said instead of shown.</summary>
+Public MustInherit Class BalloonTest
+    Implements IDisposable
+
+    Protected ReadOnly Said As New List(Of String)()
+
+    Protected Sub New()
+        TrayApp.BalloonHook = AddressOf Said.Add
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        TrayApp.BalloonHook = Nothing
+    End Sub
+End Class

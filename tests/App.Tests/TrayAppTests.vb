@@ -1,16 +1,6 @@
 ''' <summary>The tray menu's jobs, run through TrayApp as Program starts it.</summary>
 Public Class TrayAppTests
-    Implements IDisposable
-
-    Private ReadOnly _said As New List(Of String)()
-
-    Public Sub New()
-        TrayApp.BalloonHook = AddressOf _said.Add
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        TrayApp.BalloonHook = Nothing
-    End Sub
+    Inherits BalloonTest
 
     <Fact>
     Public Sub ClearClipboardNow_empties_the_clipboard()
@@ -46,7 +36,7 @@ Public Class TrayAppTests
             Clipboard.Clear()
             Invoke(app, "StripClipboardToPlainText")
             Assert.Equal({"Clipboard converted to plain text.", "Clipboard text is already plain text.",
-                          "Clipboard is empty — nothing to convert."}, _said)
+                          "Clipboard is empty — nothing to convert."}, Said)
         Finally
             StopApp(app)
         End Try

@@ -1,16 +1,6 @@
 ''' <summary>The jobs that run through the stand-in for Windows: the Recycle Bin, hotkeys, screen.</summary>
 Public Class WindowsStandInTests
-    Implements IDisposable
-
-    Private ReadOnly _said As New List(Of String)()
-
-    Public Sub New()
-        TrayApp.BalloonHook = AddressOf _said.Add
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        TrayApp.BalloonHook = Nothing
-    End Sub
+    Inherits BalloonTest
 
     <Fact>
     Public Sub EmptyRecycleBinNow_empties_the_trash_then_says_it_is_empty()
@@ -25,12 +15,12 @@ Public Class WindowsStandInTests
         Try
             Assert.Equal(2L, RecycleBin.ItemCount())
             Invoke(app, "RequestEmptyBin", False)
-            Assert.True(PumpUntil(Function() _said.Count = 1, 5000))
-            Assert.Matches("^Recycle Bin emptied in \d+[.,]\d seconds\.$", _said(0))
+            Assert.True(PumpUntil(Function() Said.Count = 1, 5000))
+            Assert.Matches("^Recycle Bin emptied in \d+[.,]\d seconds\.$", Said(0))
             Assert.Empty(IO.Directory.GetFileSystemEntries(IO.Path.Combine(data, "Trash", "files")))
             Assert.Empty(IO.Directory.GetFileSystemEntries(IO.Path.Combine(data, "Trash", "info")))
             Invoke(app, "RequestEmptyBin", False)
-            Assert.Equal("The Recycle Bin is already empty.", _said.Last())
+            Assert.Equal("The Recycle Bin is already empty.", Said.Last())
             Assert.False(RecycleBin.EmptyBin(IntPtr.Zero))
             Assert.True(RecycleBin.LastWasAlreadyEmpty)
         Finally
@@ -40,10 +30,10 @@ Public Class WindowsStandInTests
     End Sub
 
     Private Function PressStrips(keys As String) As Boolean
-        _said.Clear()
+        Said.Clear()
         Clipboard.SetDataObject("tab" & ChrW(&H2192), True)
         Process.Start("xdotool", "key " & keys).WaitForExit()
-        Return PumpUntil(Function() _said.Contains("Clipboard converted to plain text."), 2000)
+        Return PumpUntil(Function() Said.Contains("Clipboard converted to plain text."), 2000)
     End Function
 
     <Fact>
