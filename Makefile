@@ -30,7 +30,7 @@ test: build
 # A display with a system tray, started when there is none, and the Startup and Desktop folders.
 desktop:
 	xdpyinfo -display $(DISPLAY) >/dev/null 2>&1 || { Xvfb $(DISPLAY) -screen 0 1280x800x24 & sleep 2; }
-	pgrep -x trayer >/dev/null || { DISPLAY=$(DISPLAY) trayer --edge bottom --align right \
+	xwininfo -display $(DISPLAY) -root -children | grep -q '"trayer"' || { DISPLAY=$(DISPLAY) trayer --edge bottom --align right \
 		--widthtype pixel --width 120 --height 32 & sleep 1; }
 	mkdir -p $(STARTUP) $(HOME)/Desktop
 
