@@ -9,8 +9,9 @@ APP := 001_part/src/bin/$(CONFIG)/net48
 SETUP := 002_part/src/bin/$(CONFIG)/net48
 # Mono's Startup folder is "" (the working directory): both programs start in the same one.
 STARTUP := $(HOME)/.config/autostart
-RUN := cd $(STARTUP) && DISPLAY=$(DISPLAY) MONO_IOMAP=all LD_LIBRARY_PATH=$(CURDIR)/stubs/bin \
-	LD_PRELOAD=$(CURDIR)/stubs/bin/libprocname.so \
+# The native stand-ins, for the programs and the tests alike.
+STUBS := MONO_IOMAP=all LD_LIBRARY_PATH=$(CURDIR)/stubs/bin LD_PRELOAD=$(CURDIR)/stubs/bin/libprocname.so
+RUN := cd $(STARTUP) && DISPLAY=$(DISPLAY) $(STUBS) \
 	BROWSER=$(CURDIR)/stubs/browser ALSA_CONFIG_PATH=/usr/share/alsa/alsa.conf:$(CURDIR)/stubs/asoundrc
 
 build: stubs/bin/libuser32.so stubs/bin/libshell32.so stubs/bin/libprocname.so
@@ -24,8 +25,7 @@ stubs/bin/lib%.so: stubs/%.c
 
 test: build
 	for t in tests/App.Tests/App.Tests.vbproj tests/Setup.Tests/Setup.Tests.csproj; do \
-		LD_LIBRARY_PATH=$(CURDIR)/stubs/bin LD_PRELOAD=$(CURDIR)/stubs/bin/libprocname.so MONO_IOMAP=all \
-		xvfb-run -a -s "-screen 0 1280x800x24" dotnet test $$t -c $(CONFIG) --no-build || exit 1; done
+		$(STUBS) xvfb-run -a -s "-screen 0 1280x800x24" dotnet test $$t -c $(CONFIG) --no-build || exit 1; done
 
 # A display with a system tray, started when there is none, and the Startup and Desktop folders.
 desktop:

@@ -49,19 +49,19 @@ Friend Module UpdateCheck
             End Using
             If outcome.ServerBuild = 0 Then
                 Return Fail(outcome, "UPD-NOBUILD", "The download on the server holds no build marker.",
-                            url & Environment.NewLine & "Entries: " & String.Join(", ", names))
+                            url, "Entries: " & String.Join(", ", names))
             End If
         Catch ex As WebException
             Dim response = TryCast(ex.Response, HttpWebResponse)
             If response IsNot Nothing Then
                 Return Fail(outcome, $"UPD-HTTP-{CInt(response.StatusCode)}",
-                            $"The update server answered {CInt(response.StatusCode)} {response.StatusDescription}.", url & Environment.NewLine & ex.ToString())
+                            $"The update server answered {CInt(response.StatusCode)} {response.StatusDescription}.", url, ex.ToString())
             End If
-            Return Fail(outcome, $"UPD-NET-{ex.Status}", "Could not connect to the update server.", url & Environment.NewLine & ex.ToString())
+            Return Fail(outcome, $"UPD-NET-{ex.Status}", "Could not connect to the update server.", url, ex.ToString())
         Catch ex As IO.InvalidDataException
-            Return Fail(outcome, "UPD-ZIP", "The download on the server is not a zip file.", url & Environment.NewLine & ex.ToString())
+            Return Fail(outcome, "UPD-ZIP", "The download on the server is not a zip file.", url, ex.ToString())
         Catch ex As Exception
-            Return Fail(outcome, $"UPD-EX-{ex.GetType().Name}", ex.Message, url & Environment.NewLine & ex.ToString())
+            Return Fail(outcome, $"UPD-EX-{ex.GetType().Name}", ex.Message, url, ex.ToString())
         End Try
 
         ' The build-numbered download is preferred where the server confirms it is there.
@@ -78,10 +78,11 @@ Friend Module UpdateCheck
         Return outcome
     End Function
 
-    Private Function Fail(outcome As UpdateCheckOutcome, code As String, text As String, detail As String) As UpdateCheckOutcome
+    ''' <summary>The failed outcome; its detail names the address first.</summary>
+    Private Function Fail(outcome As UpdateCheckOutcome, code As String, text As String, url As String, detail As String) As UpdateCheckOutcome
         outcome.ErrorCode = code
         outcome.ErrorText = text
-        outcome.Detail = detail
+        outcome.Detail = url & Environment.NewLine & detail
         Return outcome
     End Function
 End Module
