@@ -135,6 +135,8 @@ Friend Class ErrorDialog
         AcceptButton = btnOk
         ' Enter and Esc both close the dialog.
         CancelButton = btnOk
+        ' Focus starts on OK: a focused Copy button would take the Enter itself.
+        ActiveControl = btnOk
         ClientSize = New Size(clientW, y + 28 + 16)
     End Sub
 

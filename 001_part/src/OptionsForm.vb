@@ -497,7 +497,11 @@ Partial Friend Class OptionsForm
         ' handlers ignore the values LoadValues puts back.
         BeginInvoke(New MethodInvoker(Sub()
                                           _isLoading = True
+                                          ' The old controls are disposed, so their window and
+                                          ' font handles go with them.
+                                          Dim old = Controls.Cast(Of Control)().ToList()
                                           Controls.Clear()
+                                          old.ForEach(Sub(c) c.Dispose())
                                           BuildUI()
                                           ' LoadValues fills the new controls from _settings, the
                                           ' last applied values, so the rebuilt form shows those

@@ -630,12 +630,17 @@ Friend Class TrayApp
         End If
 
         ' Leave protected text alone until something else is copied.
-        If _protectedHash <> "" AndAlso Clipboard.ContainsText() Then
-            ' A match exits before the countdown can start, so protected text is never cleared by
-            ' the timer. Any other text drops the protection for good.
-            If ComputeHash(Clipboard.GetText(TextDataFormat.UnicodeText)) = _protectedHash Then Exit Sub
-            _protectedHash = ""
-        End If
+        Try
+            If _protectedHash <> "" AndAlso Clipboard.ContainsText() Then
+                ' A match exits before the countdown can start, so protected text is never cleared by
+                ' the timer. Any other text drops the protection for good.
+                If ComputeHash(Clipboard.GetText(TextDataFormat.UnicodeText)) = _protectedHash Then Exit Sub
+                _protectedHash = ""
+            End If
+        Catch
+            ' The clipboard is held open by another process: the next poll looks again.
+            Exit Sub
+        End Try
 
         ' Clipboard has something in it. If we weren't already tracking, start now.
         If Not _clipboardWasPopulated Then
@@ -1149,9 +1154,10 @@ Friend Class TrayApp
             End If
             Dim plain As String = StripToPlainText(original)
 
-            ' If the conversion changes nothing, say so and leave the clipboard
-            ' alone.
-            Dim alreadyPlain As Boolean = NormalizeNewlines(original).Trim() = plain
+            ' If the conversion changes nothing and no formatting (RTF or HTML) comes with the
+            ' text, say so and leave the clipboard alone.
+            Dim alreadyPlain As Boolean = NormalizeNewlines(original).Trim() = plain AndAlso
+                Not (data.GetDataPresent(DataFormats.Rtf) OrElse data.GetDataPresent(DataFormats.Html))
             If alreadyPlain Then
                 ShowBalloon("Clipboard text is already plain text.")
                 Return

@@ -46,8 +46,9 @@ Friend Module WindowsTheme
                 key.Close()
                 If val IsNot Nothing Then
                     ' The value is read as ARGB. The alpha byte is dropped and the result is made
-                    ' fully opaque.
-                    Dim c = Convert.ToUInt32(val)
+                    ' fully opaque. A DWORD comes back as Int32, negative from an alpha of &H80 up,
+                    ' so it is taken as its 32 bits.
+                    Dim c = CUInt(Convert.ToInt64(val) And &HFFFFFFFFL)
                     Dim r = CInt((c >> 16) And &HFFUI)
                     Dim g = CInt((c >> 8) And &HFFUI)
                     Dim b = CInt(c And &HFFUI)

@@ -62,6 +62,18 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub The_accent_colour_is_read_whatever_its_alpha()
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\DWM")
+            key.SetValue("ColorizationColor", &HC40078D7, Microsoft.Win32.RegistryValueKind.DWord)
+            Try
+                Assert.Equal(Drawing.Color.FromArgb(255, 0, 120, 215), PopupPalette.ForTheme(1).Accent)
+            Finally
+                key.DeleteValue("ColorizationColor")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TooltipText_names_the_timers_that_are_off()
         Assert.Equal("PC Sweeper [PAUSED]", TrayApp.TooltipText(New AppSettings With {.IsEnabled = False, .BinIsEnabled = False}, False))
         Assert.Equal("PC Sweeper -- clearing in progress", TrayApp.TooltipText(New AppSettings(), True))

@@ -35,8 +35,13 @@ Public Class TrayAppTests
             Invoke(app, "StripClipboardToPlainText")
             Clipboard.Clear()
             Invoke(app, "StripClipboardToPlainText")
+            Dim formatted As New DataObject(DataFormats.Rtf, "{\rtf1 \b Hello\b0}")
+            formatted.SetData(DataFormats.UnicodeText, "Hello")
+            Clipboard.SetDataObject(formatted, True)
+            Invoke(app, "StripClipboardToPlainText")
+            Assert.False(Clipboard.GetDataObject().GetDataPresent(DataFormats.Rtf))
             Assert.Equal({"Clipboard converted to plain text.", "Clipboard text is already plain text.",
-                          "Clipboard is empty — nothing to convert."}, Said)
+                          "Clipboard is empty — nothing to convert.", "Clipboard converted to plain text."}, Said)
         Finally
             StopApp(app)
         End Try
