@@ -97,19 +97,26 @@ Public Class UpdateCheckTests
 
     <Fact>
     Public Sub Enter_closes_the_report_dialog_without_copying()
-        Clipboard.SetDataObject("before", True)
-        ' Keys go to the window under the pointer: the dialog, in the middle of the screen.
-        Dim press = $"mousemove {Screen.PrimaryScreen.Bounds.Width \ 2} {Screen.PrimaryScreen.Bounds.Height \ 2} key "
-        Dim keys = Task.Run(Sub()
-                                Threading.Thread.Sleep(1000)
-                                Process.Start("xdotool", press & "Return").WaitForExit()
-                                Threading.Thread.Sleep(3000)    ' Escape closes it if Enter did not
-                                Process.Start("xdotool", press & "Escape").WaitForExit()
-                            End Sub)
-        Dim shown = Stopwatch.StartNew()
-        ErrorDialog.Display("Check for Updates", "Could not check for updates.", "detail")
-        Assert.InRange(shown.ElapsedMilliseconds, 0, 3500)
-        Assert.Equal("before", Clipboard.GetText())
-        keys.Wait()
+        ' The program runs first, as it does when the dialog opens: Mono posts WinForms callbacks to
+        ' the thread that made the first control, and the dialog's own thread ends with it.
+        Dim app = StartApp()
+        Try
+            Clipboard.SetDataObject("before", True)
+            ' Keys go to the window under the pointer: the dialog, in the middle of the screen.
+            Dim press = $"mousemove {Screen.PrimaryScreen.Bounds.Width \ 2} {Screen.PrimaryScreen.Bounds.Height \ 2} key "
+            Dim keys = Task.Run(Sub()
+                                    Threading.Thread.Sleep(1000)
+                                    Process.Start("xdotool", press & "Return").WaitForExit()
+                                    Threading.Thread.Sleep(3000)    ' Escape closes it if Enter did not
+                                    Process.Start("xdotool", press & "Escape").WaitForExit()
+                                End Sub)
+            Dim shown = Stopwatch.StartNew()
+            ErrorDialog.Display("Check for Updates", "Could not check for updates.", "detail")
+            Assert.InRange(shown.ElapsedMilliseconds, 0, 3500)
+            Assert.Equal("before", Clipboard.GetText())
+            keys.Wait()
+        Finally
+            StopApp(app)
+        End Try
     End Sub
 End Class
