@@ -35,15 +35,15 @@ Friend Class HotkeyMessageWindow
             Return
         End If
         If m.Msg = WM_HOTKEY Then
-            ' Ids other than 9001-9003 fall through to default processing.
+            ' Ids other than PC Sweeper's three fall through to default processing.
             Select Case m.WParam.ToInt32()
-                Case 9001
+                Case HotkeyManager.HOTKEY_ID_STRIP
                     _stripCallback()
                     Return
-                Case 9002
+                Case HotkeyManager.HOTKEY_ID_BIN
                     _binCallback()
                     Return
-                Case 9003
+                Case HotkeyManager.HOTKEY_ID_SCREEN
                     _screenCallback()
                     Return
             End Select

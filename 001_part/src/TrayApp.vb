@@ -272,7 +272,7 @@ Friend Class TrayApp
             ' Each hotkey uses its own id on the shared message window; the matching Unregister
             ' must use the same id. A failed registration is swallowed, and the hotkey simply
             ' doesn't respond.
-            HotkeyManager.RegisterHotKey(_hotkeyWindowHandle, 9001, combo.Item2, combo.Item3)
+            HotkeyManager.RegisterHotKey(_hotkeyWindowHandle, HotkeyManager.HOTKEY_ID_STRIP, combo.Item2, combo.Item3)
         Catch
         End Try
     End Sub
@@ -280,7 +280,7 @@ Friend Class TrayApp
     Private Sub UnregisterStripHotkey()
         Try
             If _hotkeyWindowHandle <> IntPtr.Zero Then
-                HotkeyManager.UnregisterHotKey(_hotkeyWindowHandle, 9001)
+                HotkeyManager.UnregisterHotKey(_hotkeyWindowHandle, HotkeyManager.HOTKEY_ID_STRIP)
             End If
         Catch
         End Try
@@ -290,14 +290,14 @@ Friend Class TrayApp
         Try
             Dim combo = HotkeyManager.BinHotkeyOptions(_settings.BinHotkeyCombo)
             EnsureMessageWindow()
-            HotkeyManager.RegisterHotKey(_hotkeyWindowHandle, 9002, combo.Item2, combo.Item3)
+            HotkeyManager.RegisterHotKey(_hotkeyWindowHandle, HotkeyManager.HOTKEY_ID_BIN, combo.Item2, combo.Item3)
         Catch
         End Try
     End Sub
     Private Sub UnregisterBinHotkey()
         Try
             If _hotkeyWindowHandle <> IntPtr.Zero Then
-                HotkeyManager.UnregisterHotKey(_hotkeyWindowHandle, 9002)
+                HotkeyManager.UnregisterHotKey(_hotkeyWindowHandle, HotkeyManager.HOTKEY_ID_BIN)
             End If
         Catch
         End Try
@@ -308,7 +308,7 @@ Friend Class TrayApp
         Try
             Dim combo = HotkeyManager.ScreenHotkeyOptions(_settings.ScreenHotkeyCombo)
             EnsureMessageWindow()
-            HotkeyManager.RegisterHotKey(_hotkeyWindowHandle, 9003, combo.Item2, combo.Item3)
+            HotkeyManager.RegisterHotKey(_hotkeyWindowHandle, HotkeyManager.HOTKEY_ID_SCREEN, combo.Item2, combo.Item3)
         Catch
         End Try
     End Sub
@@ -316,7 +316,7 @@ Friend Class TrayApp
     Private Sub UnregisterScreenHotkey()
         Try
             If _hotkeyWindowHandle <> IntPtr.Zero Then
-                HotkeyManager.UnregisterHotKey(_hotkeyWindowHandle, 9003)
+                HotkeyManager.UnregisterHotKey(_hotkeyWindowHandle, HotkeyManager.HOTKEY_ID_SCREEN)
             End If
         Catch
         End Try
@@ -402,7 +402,7 @@ Friend Class TrayApp
         '  makes it read as a section title rather than just another item.
         Dim heading As New ToolStripMenuItem($"PC Sweeper {AppVersion.GetVersionLabel()}") With {
             .Enabled = False,
-            .Tag = "heading"     ' tag for the renderer
+            .Tag = DarkMenuRenderer.HeadingTag
         }
         heading.Font = New Font(heading.Font, FontStyle.Bold)
         If headingTint <> Color.Empty Then
@@ -1318,7 +1318,7 @@ Friend Class TrayApp
     ''' The "update available" announcement text, used also by the self-test harness.
     ''' </summary>
     Friend Shared Function UpdateAvailableText(outcome As UpdateCheckOutcome) As String
-        Dim t As String = $"A newer build of PC Sweeper is available (Build {outcome.ServerBuild}; you have Build {41})." &
+        Dim t As String = $"A newer build of PC Sweeper is available (Build {outcome.ServerBuild}; you have Build {BuildInfo.Number})." &
                           Environment.NewLine & Environment.NewLine &
                           "Click OK to download it."
         ' When the numbered file couldn't be confirmed, the notice names both files so the user
@@ -1351,9 +1351,8 @@ Friend Class TrayApp
         _settings.LastUpdateCheckUtc = DateTime.UtcNow
         IniFile.Save(_settings)
 
-        ' The server's build is compared against the build number written into this code; the same
-        ' literal appears in both messages.
-        If outcome.ServerBuild > 41 Then
+        ' The server's build is compared against this build's number, which both messages show.
+        If outcome.ServerBuild > BuildInfo.Number Then
             If MessageBox.Show(UpdateAvailableText(outcome), "Update Available",
                                    MessageBoxButtons.OKCancel, MessageBoxIcon.Information,
                                    MessageBoxDefaultButton.Button1) = DialogResult.OK Then
@@ -1363,7 +1362,7 @@ Friend Class TrayApp
             MessageBox.Show(
                 "PC Sweeper is up to date." &
                 Environment.NewLine & Environment.NewLine &
-                $"You have Build {41}. The download posted on pcsweeper.example is Build {outcome.ServerBuild}.",
+                $"You have Build {BuildInfo.Number}. The download posted on pcsweeper.example is Build {outcome.ServerBuild}.",
                 "Check for Updates", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
     End Sub
