@@ -149,26 +149,26 @@ Module ClipboardHistory
 
     Public Function Clear(ByVal keepPinned As Boolean) As HistoryOutcome
         Dim result As New HistoryOutcome()
-        Dim help As New StringBuilder()
-        help.AppendLine("Clear clipboard history; keep pinned items = " & keepPinned.ToString())
+        Dim log As New StringBuilder()
+        log.AppendLine("Clear clipboard history; keep pinned items = " & keepPinned.ToString())
         Try
             Dim clip As Type = ClipboardType()
             If clip Is Nothing Then
-                help.AppendLine("  This version of Windows has no clipboard history to clear.")
+                log.AppendLine("  This version of Windows has no clipboard history to clear.")
             Else
                 ' If IsHistoryEnabled cannot be found, history is assumed to be on and the clear
                 ' is still tried.
                 Dim enabled As Boolean = True
                 Dim isEnabled As MethodInfo = clip.GetMethod("IsHistoryEnabled", Type.EmptyTypes)
                 If isEnabled IsNot Nothing Then enabled = CBool(isEnabled.Invoke(Nothing, Nothing))
-                help.AppendLine("  Clipboard history turned on in Windows: " & enabled.ToString())
+                log.AppendLine("  Clipboard history turned on in Windows: " & enabled.ToString())
 
                 ' When history is off, nothing is attempted and the outcome is neither attempted
                 ' nor failed.
                 If enabled Then
                     result.Attempted = True
                     Dim cleared As Boolean = CBool(clip.GetMethod("ClearHistory", Type.EmptyTypes).Invoke(Nothing, Nothing))
-                    help.AppendLine("  ClearHistory returned " & cleared.ToString())
+                    log.AppendLine("  ClearHistory returned " & cleared.ToString())
                     If Not cleared Then
                         result.Failed = True
                         result.ErrorText = "Windows reported that it did not clear the clipboard history."
@@ -176,7 +176,7 @@ Module ClipboardHistory
 
                     ' This runs even when ClearHistory returned False. Fail keeps the first
                     ' ErrorText, so that earlier message is not replaced.
-                    If Not keepPinned Then RemoveWhatIsLeft(clip, result, help)
+                    If Not keepPinned Then RemoveWhatIsLeft(clip, result, log)
                 End If
             End If
         Catch ex As Exception
@@ -187,14 +187,14 @@ Module ClipboardHistory
             Dim root As Exception = Innermost(ex)
             result.ErrorText = root.Message
             ' X8 prints the HResult as eight hex digits, so -2147467259 appears as 0x80004005.
-            help.AppendLine($"  {root.GetType().FullName} (0x{root.HResult:X8}): {root.Message}")
+            log.AppendLine($"  {root.GetType().FullName} (0x{root.HResult:X8}): {root.Message}")
         End Try
         If result.Failed Then
-            help.AppendLine($"PC Sweeper {AppVersion.GetVersionLabel()}; {RealWindowsVersion()}; CLR {Environment.Version}; " &
-                             $"{If(Environment.Is64BitProcess, "64", "32")}-bit process; " &
-                             $"{Threading.Thread.CurrentThread.GetApartmentState()} thread")
+            log.AppendLine($"PC Sweeper {AppVersion.GetVersionLabel()}; {RealWindowsVersion()}; CLR {Environment.Version}; " &
+                            $"{If(Environment.Is64BitProcess, "64", "32")}-bit process; " &
+                            $"{Threading.Thread.CurrentThread.GetApartmentState()} thread")
         End If
-        result.Detail = help.ToString().TrimEnd()
+        result.Detail = log.ToString().TrimEnd()
         Return result
     End Function
 

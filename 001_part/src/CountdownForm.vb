@@ -72,7 +72,7 @@ Partial Friend Class CountdownForm
         ' WAV.
         seconds = Math.Max(1, seconds)
         ' Length of one click in samples: 100 ms at 22050 Hz is 2205 samples, matching ToneMs.
-        Dim leadIn As Integer = 2205
+        Dim toneSamples As Integer = 2205
         ' About 5 ms at 22050 Hz, matching FadeMs.
         Dim fadeSamples As Integer = 110
         ' 250 ms of silence at 22050 Hz is 5512 samples, matching LeadInMs.
@@ -81,7 +81,7 @@ Partial Friend Class CountdownForm
         ' does.
         Dim tail As Integer = 1102
         ' For 3 seconds this is 5512 + 44100 + 2205 + 1102 = 52919 samples, about 2.4 s.
-        Dim total As Integer = toneStart + SampleRate * (seconds - 1) + leadIn + tail
+        Dim total As Integer = toneStart + SampleRate * (seconds - 1) + toneSamples + tail
 
         Dim pcm(total - 1) As Short
         For s As Integer = 0 To seconds - 1
@@ -89,10 +89,10 @@ Partial Friend Class CountdownForm
             ' Clicks are one second apart. Click s starts at sample 5512 + 22050*s, so the last
             ' one still fits within total.
             Dim start As Integer = toneStart + SampleRate * s
-            For i As Integer = 0 To leadIn - 1
+            For i As Integer = 0 To toneSamples - 1
                 ' Linear ramp over the first and last 110 samples of each click. For example, at i
                 ' = 55 the gain is 0.5. In the middle it is capped at 1.
-                Dim env As Double = Math.Min(1.0, CDbl(Math.Min(i, leadIn - 1 - i)) / Math.Max(1, fadeSamples))
+                Dim env As Double = Math.Min(1.0, CDbl(Math.Min(i, toneSamples - 1 - i)) / Math.Max(1, fadeSamples))
                 ' Peak is 0.35 * 32767, about 11468, so CShort cannot overflow.
                 pcm(start + i) = CShort(Math.Sin(2.0 * Math.PI * freq * i / SampleRate) * env * Loudness * 32767.0)
             Next

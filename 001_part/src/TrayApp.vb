@@ -1001,8 +1001,8 @@ Friend Class TrayApp
     Private Sub OnTrayClick(sender As Object, e As EventArgs)
         ' Left-click: empty the Bin right away. The right-click opens the menu,
         ' which carries all the other commands (pause, edit, options...).
-        Dim me2 As MouseEventArgs = TryCast(e, MouseEventArgs)
-        If me2 IsNot Nothing AndAlso me2.Button = MouseButtons.Left Then
+        Dim mouse As MouseEventArgs = TryCast(e, MouseEventArgs)
+        If mouse IsNot Nothing AndAlso mouse.Button = MouseButtons.Left Then
             RequestEmptyBinDeferred(False)
         End If
     End Sub
