@@ -14,7 +14,7 @@ Friend Module AppIcon
         Dim sz As Size = SystemInformation.SmallIconSize
 
         Try
-            Using stream As System.IO.Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("PCSweeper.ico")
+            Using stream As Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("PCSweeper.ico")
                 If stream IsNot Nothing Then
                     Return New Icon(stream, sz)
                 End If

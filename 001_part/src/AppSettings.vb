@@ -83,9 +83,8 @@ Friend Class AppSettings
         If Not ScreenOffEnabled OrElse alreadyDone Then Return False
         ' The Long literal keeps the product in Long, e.g. 60 minutes → 3,600,000 ms.
         If idleMs < ScreenOffMinutes * 60000L Then Return False
-        Dim ns = notificationState
         ' States 2, 3 and 4 block the timer; every other value, including 0, lets it fire.
-        If ns = 2 OrElse ns = 3 OrElse ns = 4 Then
+        If notificationState = 2 OrElse notificationState = 3 OrElse notificationState = 4 Then
             Return False
         End If
         Return True

@@ -54,7 +54,7 @@ Partial Friend Class CountdownForm
     ''' publishes a short tag for every sound transition instead of synthesizing
     ''' and playing audio.
     ''' </summary>
-    Friend Shared SoundHook As System.Action(Of String) = Nothing
+    Friend Shared SoundHook As Action(Of String) = Nothing
 
     Public ReadOnly Property Cancelled As Boolean
         Get
@@ -92,7 +92,7 @@ Partial Friend Class CountdownForm
             For i As Integer = 0 To toneSamples - 1
                 ' Linear ramp over the first and last 110 samples of each click. For example, at i
                 ' = 55 the gain is 0.5. In the middle it is capped at 1.
-                Dim env As Double = Math.Min(1.0, CDbl(Math.Min(i, toneSamples - 1 - i)) / Math.Max(1, fadeSamples))
+                Dim env As Double = Math.Min(1.0, Math.Min(i, toneSamples - 1 - i) / Math.Max(1, fadeSamples))
                 ' Peak is 0.35 * 32767, about 11468, so CShort cannot overflow.
                 pcm(start + i) = CShort(Math.Sin(2.0 * Math.PI * freq * i / SampleRate) * env * Loudness * 32767.0)
             Next

@@ -235,7 +235,7 @@ Partial Friend Class OptionsForm
 
     Private Sub BuildUI()
         Dim theme = WindowsTheme.ResolveTheme(_previewThemeMode)
-        Dim dark = CBool(theme)
+        Dim dark = theme <> WindowsTheme.EffectiveTheme.Light
         _pal = DialogPalette.ForTheme(theme)
         NewTips()
 

@@ -465,7 +465,7 @@ class SetupForm : Form
                 try { SetupPayload.ExtractAppExe(target); break; }
                 catch (Exception ex) when (attempt < 10 && (ex is IOException || ex is UnauthorizedAccessException))
                 {
-                    System.Threading.Thread.Sleep(300);
+                    Thread.Sleep(300);
                 }
                 // This is reached only after a caught failure, because a successful extract breaks
                 // out of the loop before it.
