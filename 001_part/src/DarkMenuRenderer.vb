@@ -9,15 +9,7 @@ Friend Class DarkMenuRenderer
     ''' <summary>
     ''' Color.Empty means no override, and disabled headings then use the ordinary disabled colour.
     ''' </summary>
-    Private _HeadingColor As Color = Color.Empty    ' set to override disabled-heading colour
-    Public Property HeadingColor As Color
-        Get
-            Return _HeadingColor
-        End Get
-        Set(value As Color)
-            _HeadingColor = value
-        End Set
-    End Property
+    Public Property HeadingColor As Color = Color.Empty    ' set to override disabled-heading colour
 
     ''' <summary>Identifies a disabled heading item so RenderItemText can give it HeadingColor.</summary>
     Public Const HeadingTag As String = "heading"
