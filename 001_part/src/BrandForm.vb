@@ -26,7 +26,7 @@ Friend MustInherit Class BrandForm
         _hint = hint
         _hintTop = hintTop
 
-        FormBorderStyle = Windows.Forms.FormBorderStyle.None
+        FormBorderStyle = FormBorderStyle.None
         StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Size(500, height)
         BackColor = _pal.BackColor
